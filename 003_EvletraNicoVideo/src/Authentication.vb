@@ -23,7 +23,7 @@ Public NotInheritable Class Authentication
   ''' ServicePoint in the application domain, not just for this class.
   ''' </summary>
   Shared Sub New()
-    Dim type = Type.GetType("Mono.Runtime")
+    Dim type = System.Type.GetType("Mono.Runtime")
     If (type IsNot Nothing) Then
       Net.ServicePointManager.CertificatePolicy = New CerPol()
     End If

@@ -22,6 +22,10 @@ Public Class NicoLiveCommentService
     Private Wokers As List(Of BackgroundWorker) = New List(Of BackgroundWorker)
     Private NgWord As XDocument
 
+    ''' <summary>The account that GetCookies signs in with.</summary>
+    Public Property Mail As String
+    Public Property Password As String
+
     Protected Overridable Sub OnLiveCommentReceived(e As LiveCommentEventArgs)
         RaiseEvent LiveCommentReceived(Me, e)
     End Sub
@@ -142,6 +146,8 @@ Public Class NicoLiveCommentService
         Dim request As HttpWebRequest = DirectCast(WebRequest.Create(domain), HttpWebRequest)
         request.Method = "POST"
         Dim PostData As PostData = New PostData()
+        PostData.Add("mail", Mail)
+        PostData.Add("password", Password)
         '' ContentTypeにmultipart/form-dataとバウンダリーのヘッダーを設定する
         request.ContentType = "multipart/form-data; boundary=" & PostData.Boundary
         request.CookieContainer = New CookieContainer()

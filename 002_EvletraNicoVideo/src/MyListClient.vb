@@ -22,9 +22,16 @@ Public Class MyListClient
         Me.UserSession = userSesseion
     End Sub
 
-    Public Function GetDefaultList() As String
+    Public Function GetDefaultList() As List(Of MyListItem)
         Dim response As String = Me.GetContent(New Uri(String.Format(ApiUrlFormat, "deflist", "list")))
+        Dim deserialized As Dictionary(Of String, Object) = New Web.Script.Serialization.JavaScriptSerializer().DeserializeObject(response)
+        Me.RaiseExceptionIfNecessary(deserialized)
 
+        Dim items As New List(Of MyListItem)
+        For Each itemElement In CType(deserialized("mylistitem"), Object())
+            items.Add(Me.ConvertToMyListItem(itemElement))
+        Next
+        Return items
     End Function
 
     Private Function ConvertToMyListItem(hash As Dictionary(Of String, Object)) As MyListItem
@@ -42,6 +49,8 @@ Public Class MyListClient
         item.CreateUnixTime = Convert.ToInt64(hash("create_time"))
         item.UpdateUnixTime = Convert.ToInt64(hash("update_time"))
         Dim detail As Dictionary(Of String, Object) = DirectCast(hash("item_data"), Dictionary(Of String, Object))
+        item.Data = New VideoInfo(New Id(Convert.ToString(detail("video_id")))) With {.Title = Convert.ToString(detail("title"))}
+        Return item
     End Function
 
 

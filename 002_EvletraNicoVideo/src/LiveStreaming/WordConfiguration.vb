@@ -210,12 +210,18 @@ Namespace LiveStreaming
             Me._NGWords.Remove(word)
         End Sub
 
+        ''' <summary>
+        ''' Adds, through <see cref="AddNGWord" />, an Id entry for the comment's user.
+        ''' </summary>
         Public Sub AddNGWordFrom(comment As LiveCommentMessage)
-
+            Me.AddNGWord(New NGWord(NGWordSourceType.Id, comment.UserId, False, False, CLng((Date.UtcNow - New Date(1970, 1, 1)).TotalSeconds)))
         End Sub
 
+        ''' <summary>
+        ''' Removes the Id entries for the comment's user from the local list, as RemoveNGWord does.
+        ''' </summary>
         Public Sub RemoveNGWordFrom(comment As LiveCommentMessage)
-
+            Me._NGWords.RemoveAll(Function(item) item.SourceType = NGWordSourceType.Id AndAlso item.Source = comment.UserId)
         End Sub
 
 #Region "処理機構"

@@ -10,7 +10,7 @@ Public Class MyListClient : Inherits ClientBase
         MyBase.New(userSesseion)
     End Sub
 
-    Public Function GetDefaultList() As String
+    Public Function GetDefaultList() As List(Of MyListItem)
         Dim result As String = GetContent(New Uri(String.Format(ApiUrlFormat, "deflist", "list")))
         Dim serializer As New JavaScriptSerializer()
         ' JavaScriptSerializer gives JSON objects as Dictionary(Of String, Object) and arrays
@@ -26,6 +26,7 @@ Public Class MyListClient : Inherits ClientBase
         For Each itemElement In items
             mylistItems.Add(Me.ConvertToMyListItem(itemElement))
         Next
+        Return mylistItems
     End Function
 
     ''' <summary>
@@ -46,8 +47,9 @@ Public Class MyListClient : Inherits ClientBase
         item.UpdateUnixTime = Convert.ToInt64(hash("update_time"))
 
         Dim itemData As Dictionary(Of String, Object) = CType(hash("item_data"), Dictionary(Of String, Object))
+        item.Data = New VideoInfo(New Id(Convert.ToString(itemData("video_id")))) With {.Title = Convert.ToString(itemData("title"))}
 
-        Return Nothing
+        Return item
     End Function
 
     ''' <summary>

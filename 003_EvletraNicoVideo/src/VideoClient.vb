@@ -24,9 +24,15 @@ Public Class VideoClient : Inherits IdClientBase
         Fill()
     End Sub
 
+    ''' <summary>Loads the Info of the given video, as New(videoId) does.</summary>
     Public Sub Connect(ByVal videoId As Id)
+        Construct(videoId)
+        _Info = New VideoInfo(videoId)
+        Fill()
     End Sub
+    ''' <summary>Loads the Info of this client's video again.</summary>
     Public Sub Connect()
+        Connect(Id)
     End Sub
 
     ''' <summary>

@@ -137,12 +137,12 @@ Namespace LiveStreaming
 
         ''' <summary>コメントからNGワードの追加を行います。</summary>
         Public Sub AddNGWordFrom(ByVal comment As LiveCommentMessage)
-
+            AddNGWord(New NGWord(NGWordSourceType.Id, comment.UserId, False, False, CLng((Date.UtcNow - New Date(1970, 1, 1)).TotalSeconds)))
         End Sub
 
         ''' <summary>コメントからNGワードの削除を行います。</summary>
         Public Sub RemoveNGWordFrom(ByVal comment As LiveCommentMessage)
-
+            _NGWords.RemoveAll(Function(word) word.SourceType = NGWordSourceType.Id AndAlso word.Source = comment.UserId)
         End Sub
 
         ''' <summary>コメントにNGワードを評価して、このクラスに反映します。</summary>

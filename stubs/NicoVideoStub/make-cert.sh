@@ -8,7 +8,7 @@ mkdir -p cert
 cd cert
 if [ ! -f server.pfx ]; then
   openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -keyout ca.key -out ca.pem \
-    -subj "/CN=NicoVideoStub CA" -addext "basicConstraints=critical,CA:TRUE" \
+    -subj "/CN=NicoVideoStub CA $(date +%s%N)" -addext "basicConstraints=critical,CA:TRUE" \
     -addext "keyUsage=critical,keyCertSign,cRLSign" 2>/dev/null
   openssl req -newkey rsa:2048 -nodes -keyout server.key -out server.csr -subj "/CN=secure.nicovideo.jp" 2>/dev/null
   printf 'subjectAltName=DNS:secure.nicovideo.jp\nextendedKeyUsage=serverAuth\nbasicConstraints=CA:FALSE\n' > server.ext

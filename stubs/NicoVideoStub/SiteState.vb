@@ -106,6 +106,11 @@ Public Class SiteState
                                 </getalertstatus>)
     End Function
 
+    ''' <summary>The program's visitors: those of the data and those seated since.</summary>
+    Private Function Visitors(ByVal program As XElement) As Integer
+        Return CInt(program.@watch_count) + If(Seats.ContainsKey(program.@id), Seats(program.@id).Count, 0)
+    End Function
+
     Private Function Joined(ByVal account As XElement, ByVal program As XElement) As Boolean
         Return account.@joined.Split(" "c).Contains(program.@station)
     End Function
@@ -136,7 +141,7 @@ Public Class SiteState
                     <id><%= program.@id %></id>
                     <title><%= program.@title %></title>
                     <description><%= program.@description %></description>
-                    <watch_count><%= CInt(program.@watch_count) + seated.Count %></watch_count>
+                    <watch_count><%= Visitors(program) %></watch_count>
                     <comment_count><%= program.<chat>.Count() %></comment_count>
                     <default_community><%= program.@station %></default_community>
                     <owner_id><%= program.@caster %></owner_id>
@@ -178,7 +183,7 @@ Public Class SiteState
                     <id><%= program.@id %></id>
                     <token><%= Tokens(program.@id) %></token>
                     <start_time><%= program.@start_time %></start_time>
-                    <watch_count><%= CInt(program.@watch_count) + If(Seats.ContainsKey(program.@id), Seats(program.@id).Count, 0) %></watch_count>
+                    <watch_count><%= Visitors(program) %></watch_count>
                     <comment_count><%= program.<chat>.Count() %></comment_count>
                     <allow_vote><%= program.@allow_vote %></allow_vote>
                 </stream>

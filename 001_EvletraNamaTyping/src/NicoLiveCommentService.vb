@@ -111,7 +111,7 @@ Public Class NicoLiveCommentService
             End If
 
             ' This blocks until the comment server closes the connection.
-            CommentGettingProcedure(hostname, port, thread, Cookies)
+            CommentGettingProcedure(hostname, port, thread, Cookies, DirectCast(sender, BackgroundWorker))
         Catch ex As Exception
             Return
         End Try
@@ -160,8 +160,9 @@ Public Class NicoLiveCommentService
 
         Dim cookies As CookieCollection = Nothing
         Try
-            Dim response As WebResponse = request.GetResponse()
-            cookies = request.CookieContainer.GetCookies(request.RequestUri)
+            Using response As WebResponse = request.GetResponse()
+                cookies = request.CookieContainer.GetCookies(request.RequestUri)
+            End Using
         Catch ex As WebException
             ' WebExceptionのStatusCodeを参照すれば"4xx"だとか"5xx"だとかがわかるので
             ' 404とかだったらリトライするとか考慮できる
@@ -198,7 +199,7 @@ Public Class NicoLiveCommentService
         Return content
     End Function
 
-    Private Sub CommentGettingProcedure(hostname As String, port As Integer, thread As String, cookies As CookieCollection)
+    Private Sub CommentGettingProcedure(hostname As String, port As Integer, thread As String, cookies As CookieCollection, worker As BackgroundWorker)
         ' The trailing zero byte matches the terminator the read loop uses to split incoming
         ' messages.
         Const headtext As String = "<thread thread=""{0}"" version=""20061206"" res_from=""-10"" />" & Chr(0)
@@ -219,9 +220,10 @@ Public Class NicoLiveCommentService
                 Dim resb(1413) As Byte
 
                 resSize = ns.Read(resb, 0, resb.Length)
-                ' Read returns 0 once the server closes the connection. That ends the loop and
+                ' Read returns 0 once the server closes the connection, and Disconnect sets
+                ' CancellationPending, which is seen at the next read. Either ends the loop and
                 ' lets the worker complete.
-                If resSize < 1 Then
+                If resSize < 1 OrElse worker.CancellationPending Then
                     Exit While
                 End If
                 My.Computer.FileSystem.WriteAllBytes("test.txt", resb, False)

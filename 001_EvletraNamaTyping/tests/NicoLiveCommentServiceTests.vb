@@ -2,17 +2,20 @@
 Public Class NicoLiveCommentServiceTests
     Inherits StandInTest
 
-    Private ReadOnly Service As New NicoLiveCommentService()
     Private ReadOnly Comments As New List(Of LiveComment)
 
-    Public Sub New()
-        AddHandler Service.LiveCommentReceived,
+    ''' <summary>A new service, signed in as the viewer with the password, whose comments are collected.</summary>
+    Private Function Connect(ByVal password As String, ByVal liveId As String) As NicoLiveCommentService
+        Dim service As New NicoLiveCommentService() With {.Mail = ViewerMail, .Password = password}
+        AddHandler service.LiveCommentReceived,
             Sub(sender, e)
                 SyncLock Comments
                     Comments.Add(e.Comment)
                 End SyncLock
             End Sub
-    End Sub
+        service.Connect(liveId)
+        Return service
+    End Function
 
     Private Function Received() As LiveComment()
         SyncLock Comments
@@ -22,10 +25,8 @@ Public Class NicoLiveCommentServiceTests
 
     <Fact>
     Public Sub CommentsArriveWithTheirFieldsUntilTheProgramEnds()
-        Service.Mail = ViewerMail
-        Service.Password = ViewerPassword
-        Service.Connect("lv1")
-        Assert.True(Service.IsConnected)
+        Dim service = Connect(ViewerPassword, "lv1")
+        Assert.True(service.IsConnected)
         Assert.True(WaitUntil(Function() Received().Length = 3))
 
         Dim first = Received()(0)
@@ -45,18 +46,33 @@ Public Class NicoLiveCommentServiceTests
         Assert.True(pushed.IsNG)
 
         Assert.True(Server.Site.EndProgram("lv1"))
-        Assert.True(WaitUntil(Function() Not Service.IsConnected))
+        Assert.True(WaitUntil(Function() Not service.IsConnected))
     End Sub
 
-    <Theory>
-    <InlineData("wrong", "lv1")>
-    <InlineData(ViewerPassword, "lv3")>
-    <InlineData(ViewerPassword, "lv404")>
-    Public Sub NoCommentWithoutSessionOrProgram(ByVal password As String, ByVal liveId As String)
-        Service.Mail = ViewerMail
-        Service.Password = password
-        Service.Connect(liveId)
-        Assert.True(WaitUntil(Function() Not Service.IsConnected))
+    ''' <summary>
+    ''' One stand-in, so one service point of the proxy for every Connect: each failing one ends with
+    ''' no comment, and none keeps a connection that the next would wait for.
+    ''' </summary>
+    <Fact>
+    Public Sub ConnectsInARowEachEndAndTheLastReceivesComments()
+        For Each failing In {({"wrong", "lv1"}), ({ViewerPassword, "lv3"}), ({ViewerPassword, "lv404"})}
+            Dim service = Connect(failing(0), failing(1))
+            Assert.True(WaitUntil(Function() Not service.IsConnected), failing(1))
+        Next
         Assert.Empty(Comments)
+        Connect(ViewerPassword, "lv1")
+        Assert.True(WaitUntil(Function() Received().Length = 3))
+        ' xunit waits for the worker to complete before the stand-in is disposed.
+        Server.Site.EndProgram("lv1")
+    End Sub
+
+    <Fact>
+    Public Sub NoCommentAfterDisconnect()
+        Dim service = Connect(ViewerPassword, "lv1")
+        Assert.True(WaitUntil(Function() Received().Length = 3))
+        service.Disconnect()
+        Assert.True(Server.Site.AddComment("lv1", "1001", "after disconnect"))
+        Assert.True(WaitUntil(Function() Not service.IsConnected))
+        Assert.Equal(3, Received().Length)
     End Sub
 End Class

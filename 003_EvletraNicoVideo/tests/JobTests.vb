@@ -105,16 +105,16 @@ Public MustInherit Class JobTests
         Assert.Equal("NGワード", words.NGWords(0).Source)
         Assert.Equal(1700000005L, words.NGWords(0).RegisteredUnixTime)
 
-        words.AddNGWord(New NGWord(NGWordSourceType.Command, "red", False, True, 0))
+        words.AddNGWord(New NGWord(NGWordSourceType.Command, "red&size=big#1", False, True, 0))
         words.AddNGWordFrom(New LiveCommentMessage("<chat user_id=""u9"" mail=""184"">hi</chat>"))
         Assert.Equal(4, words.NGWords.Count)
         Dim loaded = WordConfiguration.Load(New Id("lv1"), session).NGWords
-        Assert.Equal({"NGワード", "anon-bad", "red", "u9"}, loaded.Select(Function(w) w.Source))
+        Assert.Equal({"NGワード", "anon-bad", "red&size=big#1", "u9"}, loaded.Select(Function(w) w.Source))
         Assert.Equal({"Command", "Id"}, loaded.Skip(2).Select(Function(w) w.SourceType.ToString()))
         Assert.True(loaded(2).SourceNeedNormalization)
 
         words.RemoveNGWordFrom(New LiveCommentMessage("<chat user_id=""anon-bad"">x</chat>"))
-        words.RemoveNGWord(words.NGWords.First(Function(w) w.Source = "red"))
+        words.RemoveNGWord(words.NGWords.First(Function(w) w.Source = "red&size=big#1"))
         Assert.Equal({"NGワード", "u9"}, words.NGWords.Select(Function(w) w.Source))
         Assert.Throws(Of NotSupportedException)(Sub() words.AddNGWord(New NGWord(NGWordSourceType.Word, "a.*", True, False, 0)))
         Assert.Equal("NOTLOGIN", Assert.Throws(Of NicoVideoException)(Function() WordConfiguration.Load(New Id("lv1"), UnknownSession())).ErrorCode)

@@ -123,7 +123,7 @@ Namespace LiveStreaming
             ' GetContent runs before the local add, so a request that throws leaves the list
             ' unchanged.
             Dim result As String = GetContent(New Uri(String.Format(WordConfigurationUrlFormat, _
-                                                                    Id, "add", Uri.EscapeUriString(word.Source), _
+                                                                    Id, "add", Uri.EscapeDataString(word.Source), _
                                                                     typeElement, _
                                                                     If(word.SourceNeedNormalization, "true", "false"))))
             _NGWords.Add(word)

@@ -226,7 +226,13 @@ Public Class NicoLiveCommentService
                 If resSize < 1 OrElse worker.CancellationPending Then
                     Exit While
                 End If
-                My.Computer.FileSystem.WriteAllBytes("test.txt", resb, False)
+                ' The copy in test.txt is only for debugging: a folder that can't be written, or
+                ' another connection writing at once, must not end this connection.
+                Try
+                    My.Computer.FileSystem.WriteAllBytes("test.txt", resb, False)
+                Catch ex As IOException
+                Catch ex As UnauthorizedAccessException
+                End Try
 
                 ' A message ends only at a zero byte that directly follows ">" (&H3E), and that
                 ' terminator is not kept. tmpbuf and flag persist across reads, so a message split
@@ -235,7 +241,7 @@ Public Class NicoLiveCommentService
                     If flag AndAlso resb(i) = 0 Then
                         resText = encoding.UTF8.GetString(tmpbuf.ToArray())
 
-                        CommentParsingProcedure(resText)
+                        CommentParsingProcedure(resText, worker)
 
                         tmpbuf.Clear()
                         flag = False
@@ -260,7 +266,7 @@ Public Class NicoLiveCommentService
     ''' Only &lt;chat&gt; elements become comments. Any parse failure, such as a missing or
     ''' non-numeric no or date, drops that message silently.
     ''' </summary>
-    Private Sub CommentParsingProcedure(text As String)
+    Private Sub CommentParsingProcedure(text As String, worker As BackgroundWorker)
         Try
             If text = "" Then
                 Return
@@ -291,9 +297,8 @@ Public Class NicoLiveCommentService
                     End If
                 Next
 
-                ' Comments from every connection are reported through the first worker in the
-                ' list.
-                Wokers.First().ReportProgress(0, tmpComment)
+                ' Each comment is reported through the worker of its own connection.
+                worker.ReportProgress(0, tmpComment)
             End If
         Catch ex As Exception
 

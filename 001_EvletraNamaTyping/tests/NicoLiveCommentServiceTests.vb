@@ -66,6 +66,23 @@ Public Class NicoLiveCommentServiceTests
         Server.Site.EndProgram("lv1")
     End Sub
 
+    ''' <summary>Where test.txt can't be written (here it is a folder), the comments still arrive.</summary>
+    <Fact>
+    Public Sub CommentsArriveWhereTheWorkingFolderCannotBeWritten()
+        Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())
+        IO.Directory.CreateDirectory(IO.Path.Combine(folder, "test.txt"))
+        Dim previous = Environment.CurrentDirectory
+        Environment.CurrentDirectory = folder
+        Try
+            Connect(ViewerPassword, "lv1")
+            Assert.True(WaitUntil(Function() Received().Length = 3))
+        Finally
+            Environment.CurrentDirectory = previous
+            IO.Directory.Delete(folder, True)
+            Server.Site.EndProgram("lv1")
+        End Try
+    End Sub
+
     <Fact>
     Public Sub NoCommentAfterDisconnect()
         Dim service = Connect(ViewerPassword, "lv1")

@@ -107,6 +107,7 @@ Public MustInherit Class JobTests
 
         words.AddNGWord(New NGWord(NGWordSourceType.Command, "red&size=big#1", False, True, 0))
         words.AddNGWordFrom(New LiveCommentMessage("<chat user_id=""u9"" mail=""184"">hi</chat>"))
+        Assert.Equal("INVALID_PARAMETER", Assert.Throws(Of NicoVideoException)(Sub() words.AddNGWord(New NGWord(NGWordSourceType.Word, "", False, False, 0))).ErrorCode)
         Assert.Equal(4, words.NGWords.Count)
         Dim loaded = WordConfiguration.Load(New Id("lv1"), session).NGWords
         Assert.Equal({"NGワード", "anon-bad", "red&size=big#1", "u9"}, loaded.Select(Function(w) w.Source))

@@ -69,6 +69,7 @@ Namespace LiveStreaming
                                              End Sub
             result.LoadAsync(liveId, userSession)
             manual.WaitOne()
+            manual.Close()
             If exception IsNot Nothing Then
                 Throw exception
             End If
@@ -197,9 +198,14 @@ Namespace LiveStreaming
                 Case NGWordSourceType.Command : type = "COMMAND"
                 Case NGWordSourceType.Id : type = "ID"
             End Select
-            ' The word is added locally only after GetContent returns; if the request throws, the
-            ' list is unchanged.
+            ' The word is added locally only after the server has taken it; if the request throws,
+            ' or the reply holds an error element, such as for a rejected word, the list is
+            ' unchanged.
             Dim result As String = Me.GetContent(New Uri(String.Format(WordConfigurationUrlFormat, Me.Id, "add", Uri.EscapeDataString(word.Source), type, If(word.SourceNeedNormalization, "true", "false"))))
+            Dim reply = System.Xml.Linq.XDocument.Parse(result).<response_ngword>
+            If reply.<error>.Value IsNot Nothing Then
+                Throw New NicoVideoException(reply.@status, reply.<error>.<code>.Value, reply.<error>.<description>.Value, Nothing)
+            End If
             Me._NGWords.Add(word)
         End Sub
 

@@ -120,12 +120,19 @@ Namespace LiveStreaming
                     typeElement = "ID"
             End Select
 
-            ' GetContent runs before the local add, so a request that throws leaves the list
-            ' unchanged.
+            ' GetContent runs before the local add, so a request that throws, or a reply that
+            ' holds an error element, such as for a rejected word, leaves the list unchanged.
             Dim result As String = GetContent(New Uri(String.Format(WordConfigurationUrlFormat, _
                                                                     Id, "add", Uri.EscapeDataString(word.Source), _
                                                                     typeElement, _
                                                                     If(word.SourceNeedNormalization, "true", "false"))))
+            Dim reply As IEnumerable(Of XElement) = XDocument.Parse(result).Elements("response_ngword")
+            If reply.Elements("error").Value IsNot Nothing Then
+                Throw New NicoVideoException(reply.AttributeValue("status"), _
+                                             reply.Elements("error").Elements("code").Value, _
+                                             reply.Elements("error").Elements("description").Value, _
+                                             Nothing)
+            End If
             _NGWords.Add(word)
         End Sub
 

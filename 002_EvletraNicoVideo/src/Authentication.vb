@@ -110,10 +110,11 @@ Public NotInheritable Class Authentication
     End Sub
 
     Private Sub Client_UploadStringCompleted(sender As Object, e As UploadStringCompletedEventArgs)
-        Dim err As Exception = Nothing
-        Dim ticket As String = GetTicket(e.Result, err)
-        ' A parse error or a non-OK status is passed in the event data rather than thrown.
-        ' Cancelled is always False.
+        Dim err As Exception = e.Error
+        Dim ticket As String = Nothing
+        If err Is Nothing Then ticket = GetTicket(e.Result, err)
+        ' A network error, a parse error or a non-OK status is passed in the event data rather
+        ' than thrown. Cancelled is always False.
         OnGetLiveAlertTicketCompleted(New GetLiveAlertTicketCompletedEventArgs(ticket, err, False, Nothing))
     End Sub
 
@@ -170,7 +171,7 @@ Public NotInheritable Class Authentication
             xDoc = XDocument.Parse(body)
         Catch ex As Exception
             Dim ex2 As New NicoVideoException(Nothing, ex)
-            [error] = ex
+            [error] = ex2
             Return Nothing
         End Try
 

@@ -39,7 +39,7 @@ Public Class MyListClient
         ' missing key.
         Dim itemId As String = Convert.ToString(hash("item_id"))
         Dim item As New MyListItem(New Id(itemId))
-        item.Type = MyListItemType.Video
+        item.Type = CType(Convert.ToInt32(hash("item_type")), MyListItemType)
         If item.Type <> MyListItemType.Video AndAlso item.Type <> MyListItemType.PictureList Then
             Debugger.Break()
 
@@ -65,7 +65,7 @@ Public Class MyListClient
             ' InvalidCastException.
             errorContainer = DirectCast(dictionary("error"), Dictionary(Of String, Object))
         End If
-        Dim ex As New NicoVideoException(status:=Convert.ToString(dictionary("status")), _
+        Dim ex As New NicoVideoException(status:=If(dictionary.ContainsKey("status"), Convert.ToString(dictionary("status")), Nothing), _
                                          errorCode:=If(errorContainer.ContainsKey("code"), Convert.ToString(errorContainer("code")), Nothing), _
                                          errorDescription:=If(errorContainer.ContainsKey("description"), Convert.ToString(errorContainer("description")), Nothing), _
                                          innerException:=Nothing)

@@ -21,6 +21,7 @@ Public Class MyListItem
     ''' Type says which kind of target the entry points to.
     ''' </summary>
     Private _Type As MyListItemType
+    <DataMember()>
     Public Property [Type]() As MyListItemType
         Get
             Return Me._Type
@@ -34,6 +35,7 @@ Public Class MyListItem
     ''' <summary>
     ''' マイリスト内で指定された項目の説明を取得または設定します。
     ''' </summary>
+    <DataMember()>
     Public Property Description() As String
         Get
             Return Me._Description
@@ -61,6 +63,7 @@ Public Class MyListItem
     ''' Defaults to 0, so an unset count cannot be told apart from zero.
     ''' </summary>
     Private _MyViewCount As Integer
+    <DataMember()>
     Public Property MyViewCount() As Integer
         Get
             Return Me._MyViewCount
@@ -74,6 +77,7 @@ Public Class MyListItem
     ''' Kept as the raw Unix time value received, not converted to DateTime; 0 means unset.
     ''' </summary>
     Private _CreateUnixTime As Long
+    <DataMember()>
     Public Property CreateUnixTime() As Long
         Get
             Return Me._CreateUnixTime
@@ -84,6 +88,7 @@ Public Class MyListItem
     End Property
 
     Private _UpdateUnixTime As Long
+    <DataMember()>
     Public Property UpdateUnixTime() As Long
         Get
             Return Me._UpdateUnixTime

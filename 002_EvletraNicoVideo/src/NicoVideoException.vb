@@ -68,10 +68,13 @@ Public Class NicoVideoException
 
     ''' <summary>
     ''' Required by the Serializable pattern so the exception can be rebuilt after crossing a
-    ''' serialization boundary.
+    ''' serialization boundary; reads back the three values that GetObjectData writes.
     ''' </summary>
     Protected Sub New(info As SerializationInfo, context As StreamingContext)
         MyBase.New(info, context)
+        Me._Status = info.GetString("Status")
+        Me._ErrorCode = info.GetString("ErrorCode")
+        Me._ErrorDescription = info.GetString("ErrorDescription")
     End Sub
 
     ''' <summary>

@@ -23,6 +23,10 @@ Public Class SiteTests
         authentication.GetLiveAlertTicketAsync(ViewerMail, "wrong")
         Assert.True(WaitUntil(Function() results.Count = 2))
         Assert.Equal("1", Assert.IsType(Of NicoVideoException)(results(1).Error).ErrorCode)
+        Server.Dispose()
+        authentication.GetLiveAlertTicketAsync(ViewerMail, ViewerPassword)
+        Assert.True(WaitUntil(Function() results.Count = 3))
+        Assert.IsType(Of WebException)(results(2).Error)
     End Sub
 
     <Fact>

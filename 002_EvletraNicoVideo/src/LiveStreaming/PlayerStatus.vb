@@ -151,6 +151,7 @@ Namespace LiveStreaming
 			instance.LoadAsync(liveId, userSession)
 
 			[raiseEvent].WaitOne()
+			[raiseEvent].Close()
 
 			' The worker's exception is thrown again on the calling thread, so Load reports
 			' failures as exceptions rather than through the event.

@@ -91,6 +91,7 @@ Namespace LiveStreaming
 			instance.LoadAsync(liveId, userSession)
 
 			[raiseEvent].WaitOne()
+			[raiseEvent].Close()
 
 			' The worker's exception is thrown again on the calling thread.
 			If handledEx IsNot Nothing Then Throw handledEx

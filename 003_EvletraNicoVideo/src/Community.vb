@@ -23,12 +23,16 @@ Public Class Community
   ''' <param name="info">必要なデータを保持する<see cref="SerializationInfo"/>インスタンス。</param>
   ''' <param name="context">シリアライズされた情報に関するコンテキスト</param>
   Protected Sub New(ByVal info As SerializationInfo, ByVal context As StreamingContext)
-    ' The parameterless IdObject constructor runs implicitly here, so Id is not restored and
-    ' stays Nothing after deserialization; only Name and IconUri are read.
+    ' The parameterless IdObject constructor runs implicitly here, so the Id is set through
+    ' Builder from the text that GetObjectData writes.
     If info Is Nothing Then
       Throw New ArgumentNullException("info")
     End If
 
+    Dim idString = info.GetString("Id")
+    If idString <> "" Then
+      Me.Builder.Id = New Id(idString)
+    End If
     Me.Name = info.GetString("Name")
 
     Dim iconUriString = info.GetString("IconUri")
@@ -45,6 +49,7 @@ Public Class Community
   ''' <param name="context">この操作の Serialization 先と Deserialization 元を表す<see cref="StreamingContext"/>フィールド。</param>
   <SecurityPermission(SecurityAction.LinkDemand, Flags:=SecurityPermissionFlag.SerializationFormatter)> _
   Public Overridable Sub GetObjectData(ByVal info As SerializationInfo, ByVal context As StreamingContext) Implements ISerializable.GetObjectData
+    info.AddValue("Id", If(Me.Id Is Nothing, "", Me.Id.ToString()))
     info.AddValue("Name", Me.Name)
     ' Nothing is written as an empty string; AbsoluteUri keeps the full form so New(Uri) can
     ' rebuild the same address.

@@ -36,7 +36,7 @@ Public Class MyListClient : Inherits ClientBase
     Private Function ConvertToMyListItem(ByVal hash As Dictionary(Of String, Object)) As MyListItem
         Dim itemId As String = Convert.ToString(hash("item_id"))
         Dim item As New MyListItem(New Id(itemId))
-        item.Type = MyListItemType.Video
+        item.Type = CType(Convert.ToInt32(hash("item_type")), MyListItemType)
         If item.Type <> MyListItemType.Video AndAlso _
            item.Type <> MyListItemType.PictureList Then
             Debugger.Break()
@@ -65,7 +65,7 @@ Public Class MyListClient : Inherits ClientBase
             If dictionary.ContainsKey("error") Then
                 n = CType(dictionary("error"), Dictionary(Of String, Object))
             End If
-            Throw New NicoVideoException(Convert.ToString(dictionary("status")), _
+            Throw New NicoVideoException(If(dictionary.ContainsKey("status"), Convert.ToString(dictionary("status")), Nothing), _
                                          If(n.ContainsKey("code"), Convert.ToString(n("code")), Nothing), _
                                          If(n.ContainsKey("description"), Convert.ToString(n("description")), Nothing), _
                                          Nothing)

@@ -11,6 +11,9 @@ Public Class NicoVideoException : Inherits Exception
     End Sub
     Protected Sub New(ByVal info As System.Runtime.Serialization.SerializationInfo, ByVal context As System.Runtime.Serialization.StreamingContext)
         MyBase.New(info, context)
+        _Status = info.GetString("Status")
+        _ErrorCode = info.GetString("ErrorCode")
+        _ErrorDescription = info.GetString("ErrorDescription")
     End Sub
     ''' <summary>
     ''' Passes a Nothing message, so the base Exception supplies its default text.

@@ -76,6 +76,16 @@ Public Class LiveAlertClientTests
         Assert.Equal({True, False}, ConnectedChanges)
     End Sub
 
+    ''' <summary>Close comes before the reading thread has opened its socket, which then reads nothing.</summary>
+    <Fact>
+    Public Sub CloseRightAfterConnectEndsTheConnection()
+        Client.Connect()
+        Client.Close()
+        Threading.Thread.Sleep(1000)
+        Assert.Empty(Previews)
+        Assert.Equal({True, False}, ConnectedChanges)
+    End Sub
+
     <Fact>
     Public Sub ConnectRefusesBadCallsAndAccounts()
         Assert.Throws(Of ArgumentOutOfRangeException)(Sub() Client.Connect(201))

@@ -13,8 +13,8 @@ Public Class OfflineTests
         Dim copy = CType(program.Clone(), LiveProgram)
         Assert.Equal(New Id("lv1"), copy.Id)
         Assert.Equal("title", copy.Title)
-        Assert.Equal(LiveProgramProperties.Title Or LiveProgramProperties.CasterId, copy.AvailableProperties)
-        Assert.False(copy.IsMemberOnly)
+        Assert.Equal(LiveProgramProperties.Title Or LiveProgramProperties.CasterId Or LiveProgramProperties.Kinds Or LiveProgramProperties.IsOnAir, copy.AvailableProperties)
+        Assert.True(copy.IsMemberOnly)
         Assert.Null(copy.Station)
 
         program.Kinds = LiveProgramKinds.Face Or LiveProgramKinds.Reserved
@@ -34,13 +34,14 @@ Public Class OfflineTests
     End Sub
 
     <Fact>
-    Public Sub CommunityKeepsNameAndIconThroughSerialization()
+    Public Sub CommunityKeepsIdNameAndIconThroughSerialization()
         Dim formatter As New BinaryFormatter()
         For Each icon In {New Uri("http://icon/co1.jpg"), Nothing}
             Using stream As New IO.MemoryStream()
                 formatter.Serialize(stream, New Community(New Id("co1")) With {.Name = "name", .IconUri = icon})
                 stream.Position = 0
                 Dim copy = CType(formatter.Deserialize(stream), Community)
+                Assert.Equal(New Id("co1"), copy.Id)
                 Assert.Equal("name", copy.Name)
                 Assert.Equal(icon, copy.IconUri)
             End Using

@@ -111,16 +111,19 @@ Namespace LiveStreaming
 
         ''' <summary>
         ''' The socket is opened on the worker thread, so Connected becomes True and
-        ''' ConnectedChanged fires before any connection exists. A failed connection shows up later
-        ''' as ConnectedChanged to False, raised from the worker thread by Close.
+        ''' ConnectedChanged fires before any connection exists, and before the worker starts. A
+        ''' failed connection shows up later as ConnectedChanged to False, raised from the worker
+        ''' thread by Close. The worker is a background thread, so it does not keep the process alive.
         ''' </summary>
         Private Sub ConnectInternal()
             Dim alertThread As New Thread(AddressOf DoAlertProcedure)
             alertThread.Name = "DoAlertProcedure"
-            alertThread.Start()
+            alertThread.IsBackground = True
 
             Me._Connected = True
             Me.OnConnectedChanged(EventArgs.Empty)
+
+            alertThread.Start()
         End Sub
 
         ''' <summary>
@@ -167,6 +170,8 @@ Namespace LiveStreaming
 
                 Me.Client = New TcpClient(Me.AlertInfo.MessageServer.Address, Me.AlertInfo.MessageServer.Port)
                 Me.NetworkStream = Me.Client.GetStream()
+                ' Close may have run while the socket was being opened; Finally then closes it.
+                If Not Me._Connected Then Return
 
                 Dim buffer() As Byte = (Encoding.UTF8.GetBytes(threadCmd))
                 Me.NetworkStream.Write(buffer, 0, buffer.Length)

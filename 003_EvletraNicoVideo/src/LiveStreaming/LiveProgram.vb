@@ -182,8 +182,7 @@ Namespace LiveStreaming
             End Get
             Set(ByVal value As LiveProgramKinds)
                 _Kinds = value
-                ' Only this setter marks Kinds as available. The Is* setters change _Kinds
-                ' directly without adding the flag.
+                ' This setter marks Kinds as available; the Is* setters go through it.
                 Me._AvailableProperties = Me._AvailableProperties Or LiveProgramProperties.Kinds
             End Set
         End Property
@@ -200,10 +199,10 @@ Namespace LiveStreaming
             End Get
             Set(ByVal value As Boolean)
                 If value Then
-                    Me._Kinds = Me._Kinds Or LiveProgramKinds.MemberOnly
+                    Me.Kinds = Me._Kinds Or LiveProgramKinds.MemberOnly
                 Else
                     ' Clears only the MemberOnly bit and leaves the other kinds untouched.
-                    Me._Kinds = Me._Kinds And (Not LiveProgramKinds.MemberOnly)
+                    Me.Kinds = Me._Kinds And (Not LiveProgramKinds.MemberOnly)
                 End If
             End Set
         End Property
@@ -218,9 +217,9 @@ Namespace LiveStreaming
             End Get
             Set(ByVal value As Boolean)
                 If value Then
-                    Me._Kinds = Me._Kinds Or LiveProgramKinds.Face
+                    Me.Kinds = Me._Kinds Or LiveProgramKinds.Face
                 Else
-                    Me._Kinds = Me._Kinds And (Not LiveProgramKinds.Face)
+                    Me.Kinds = Me._Kinds And (Not LiveProgramKinds.Face)
                 End If
             End Set
         End Property
@@ -235,9 +234,9 @@ Namespace LiveStreaming
             End Get
             Set(ByVal value As Boolean)
                 If value Then
-                    Me._Kinds = Me._Kinds Or LiveProgramKinds.Totsu
+                    Me.Kinds = Me._Kinds Or LiveProgramKinds.Totsu
                 Else
-                    Me._Kinds = Me._Kinds And (Not LiveProgramKinds.Totsu)
+                    Me.Kinds = Me._Kinds And (Not LiveProgramKinds.Totsu)
                 End If
             End Set
         End Property
@@ -252,9 +251,9 @@ Namespace LiveStreaming
             End Get
             Set(ByVal value As Boolean)
                 If value Then
-                    Me._Kinds = Me._Kinds Or LiveProgramKinds.Reserved
+                    Me.Kinds = Me._Kinds Or LiveProgramKinds.Reserved
                 Else
-                    Me._Kinds = Me._Kinds And (Not LiveProgramKinds.Reserved)
+                    Me.Kinds = Me._Kinds And (Not LiveProgramKinds.Reserved)
                 End If
             End Set
         End Property
@@ -269,7 +268,6 @@ Namespace LiveStreaming
             End Get
             Set(ByVal value As Boolean)
                 _IsOnAir = value
-                ' IsOnAir is flagged here but Clone does not copy it.
                 Me._AvailableProperties = Me._AvailableProperties Or LiveProgramProperties.IsOnAir
             End Set
         End Property
@@ -305,8 +303,7 @@ Namespace LiveStreaming
         ''' <returns><see cref="LiveProgram"/> のコピー。</returns>
         ''' <remarks><see cref="Station"/> は <see cref="ICloneable"/> を実装していないため、コピーすることができません。</remarks>
         Public Overridable Function Clone() As Object Implements System.ICloneable.Clone
-            ' The copy gets only flagged properties. Station and IsOnAir are not copied, and Kinds
-            ' set only through the Is* properties is lost because its flag was never added.
+            ' The copy gets only flagged properties. Station is not copied.
             Dim result As New LiveProgram(Me.Id)
 
             If (Me.AvailableProperties And LiveProgramProperties.Title) = LiveProgramProperties.Title Then
@@ -347,6 +344,10 @@ Namespace LiveStreaming
 
             If (Me.AvailableProperties And LiveProgramProperties.Uri) = LiveProgramProperties.Uri Then
                 result.Uri = Me.Uri
+            End If
+
+            If (Me.AvailableProperties And LiveProgramProperties.IsOnAir) = LiveProgramProperties.IsOnAir Then
+                result.IsOnAir = Me.IsOnAir
             End If
 
             Return result

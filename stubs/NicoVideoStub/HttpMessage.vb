@@ -115,7 +115,8 @@ Public Class StubResponse
         head.Append("Content-Type: " & ContentType & "; charset=utf-8" & vbCrLf)
         head.Append("Content-Length: " & content.Length & vbCrLf)
         If SetCookie IsNot Nothing Then head.Append("Set-Cookie: " & SetCookie & vbCrLf)
-        head.Append("Connection: close" & vbCrLf & vbCrLf)
+        ' Mono keeps a proxied connection for the next request unless Proxy-Connection says close.
+        head.Append("Connection: close" & vbCrLf & "Proxy-Connection: close" & vbCrLf & vbCrLf)
         Dim headBytes() As Byte = Encoding.ASCII.GetBytes(head.ToString())
         stream.Write(headBytes, 0, headBytes.Length)
         stream.Write(content, 0, content.Length)

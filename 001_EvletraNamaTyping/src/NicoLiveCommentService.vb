@@ -19,7 +19,7 @@ Public Class NicoLiveCommentService
 
     Public Event LiveCommentReceived As EventHandler(Of LiveCommentEventArgs)
 
-    Private Wokers As List(Of BackgroundWorker) = New List(Of BackgroundWorker)
+    Private Workers As List(Of BackgroundWorker) = New List(Of BackgroundWorker)
     Private NgWord As XDocument
 
     ''' <summary>The account that GetCookies signs in with.</summary>
@@ -35,22 +35,22 @@ Public Class NicoLiveCommentService
     ''' which the most recent successful fetch replaces.
     ''' </summary>
     Public Sub Connect(lv As String)
-        Dim Woker As BackgroundWorker = New BackgroundWorker
-        Woker.WorkerSupportsCancellation = True
-        Woker.WorkerReportsProgress = True
+        Dim Worker As BackgroundWorker = New BackgroundWorker
+        Worker.WorkerSupportsCancellation = True
+        Worker.WorkerReportsProgress = True
 
-        AddHandler Woker.DoWork, AddressOf Worker_DoWork
-        AddHandler Woker.ProgressChanged, AddressOf Worker_ProgressChanged
-        AddHandler Woker.RunWorkerCompleted, AddressOf Worker_RunWorkerCompleted
+        AddHandler Worker.DoWork, AddressOf Worker_DoWork
+        AddHandler Worker.ProgressChanged, AddressOf Worker_ProgressChanged
+        AddHandler Worker.RunWorkerCompleted, AddressOf Worker_RunWorkerCompleted
 
-        Wokers.Add(Woker)
+        Workers.Add(Worker)
 
-        Woker.RunWorkerAsync(lv)
+        Worker.RunWorkerAsync(lv)
     End Sub
 
     Public Sub Disconnect()
-        For Each Woker In Wokers
-            Woker.CancelAsync()
+        For Each Worker In Workers
+            Worker.CancelAsync()
         Next
     End Sub
 
@@ -60,7 +60,7 @@ Public Class NicoLiveCommentService
     ''' </summary>
     Public ReadOnly Property IsConnected() As Boolean
         Get
-            Return Wokers.Count > 0
+            Return Workers.Count > 0
         End Get
     End Property
 
@@ -73,12 +73,12 @@ Public Class NicoLiveCommentService
 
         Dim Cookies = GetCookies()
 
-        Dim content1 As String = GetContent(New Uri(String.Format("http://watch.live.nicovideo.jp/api/configurengword?video={0}&mode=get", lv)), Cookies)
-        If content1 = "" Then
+        Dim ngWordContent As String = GetContent(New Uri(String.Format("http://watch.live.nicovideo.jp/api/configurengword?video={0}&mode=get", lv)), Cookies)
+        If ngWordContent = "" Then
             Return
         End If
         Try
-            NgWord = XDocument.Parse(content1)
+            NgWord = XDocument.Parse(ngWordContent)
         Catch ex As Exception
             Return
         End Try
@@ -86,13 +86,13 @@ Public Class NicoLiveCommentService
             Return
         End If
 
-        Dim content2 As String = GetContent(New Uri("http://live.nicovideo.jp/api/getplayerstatus?v=" & lv), Cookies)
-        If content2 = "" Then
+        Dim playerStatusContent As String = GetContent(New Uri("http://live.nicovideo.jp/api/getplayerstatus?v=" & lv), Cookies)
+        If playerStatusContent = "" Then
             Return
         End If
 
         Try
-            Dim xml As XDocument = XDocument.Parse(content2)
+            Dim xml As XDocument = XDocument.Parse(playerStatusContent)
             If xml.<getplayerstatus>.@status = "fail" Then
                 Return
             End If
@@ -129,13 +129,13 @@ Public Class NicoLiveCommentService
     End Sub
 
     Private Sub Worker_RunWorkerCompleted(ByVal sender As Object, ByVal e As RunWorkerCompletedEventArgs)
-        Dim Woker As BackgroundWorker = DirectCast(sender, BackgroundWorker)
+        Dim Worker As BackgroundWorker = DirectCast(sender, BackgroundWorker)
 
-        Wokers.Remove(Woker)
+        Workers.Remove(Worker)
 
-        RemoveHandler Woker.DoWork, AddressOf Worker_DoWork
-        RemoveHandler Woker.ProgressChanged, AddressOf Worker_ProgressChanged
-        RemoveHandler Woker.RunWorkerCompleted, AddressOf Worker_RunWorkerCompleted
+        RemoveHandler Worker.DoWork, AddressOf Worker_DoWork
+        RemoveHandler Worker.ProgressChanged, AddressOf Worker_ProgressChanged
+        RemoveHandler Worker.RunWorkerCompleted, AddressOf Worker_RunWorkerCompleted
     End Sub
 
     ''' <summary>
@@ -214,7 +214,7 @@ Public Class NicoLiveCommentService
             Dim resSize As Integer
             Dim resText As String = ""
             Dim tmpbuf As List(Of Byte) = New List(Of Byte)()
-            Dim flag As Boolean
+            Dim afterTagEnd As Boolean
             While True
                 ' resb(1413) declares 1414 bytes, indices 0 to 1413.
                 Dim resb(1413) As Byte
@@ -235,21 +235,21 @@ Public Class NicoLiveCommentService
                 End Try
 
                 ' A message ends only at a zero byte that directly follows ">" (&H3E), and that
-                ' terminator is not kept. tmpbuf and flag persist across reads, so a message split
-                ' between two reads is joined.
+                ' terminator is not kept. tmpbuf and afterTagEnd persist across reads, so a message
+                ' split between two reads is joined.
                 For i As Integer = 0 To resSize - 1
-                    If flag AndAlso resb(i) = 0 Then
+                    If afterTagEnd AndAlso resb(i) = 0 Then
                         resText = encoding.UTF8.GetString(tmpbuf.ToArray())
 
                         CommentParsingProcedure(resText, worker)
 
                         tmpbuf.Clear()
-                        flag = False
+                        afterTagEnd = False
                     Else
                         If resb(i) = &H3E Then
-                            flag = True
+                            afterTagEnd = True
                         Else
-                            flag = False
+                            afterTagEnd = False
                         End If
                         tmpbuf.Add(resb(i))
                     End If
@@ -284,21 +284,19 @@ Public Class NicoLiveCommentService
                 ' then converted to local time.
                 comment.Date = (New DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc)).AddSeconds(Integer.Parse(el.@date)).ToLocalTime()
 
-                Dim tmpComment As LiveComment = comment ' ブロック内でComment使うとワーニングが出てきたので
-
                 ' Each source is used as a regular expression, so its metacharacters take effect.
                 ' A match only flags the comment; it is still reported. An invalid pattern throws
                 ' and drops the comment.
                 For Each e In NgWord...<ngclient>
                     If e.<type>.Value = "word" AndAlso
-                        Regex.IsMatch(tmpComment.Message, e.<source>.Value) Then
-                        tmpComment.IsNG = True
+                        Regex.IsMatch(comment.Message, e.<source>.Value) Then
+                        comment.IsNG = True
                         Exit For
                     End If
                 Next
 
                 ' Each comment is reported through the worker of its own connection.
-                worker.ReportProgress(0, tmpComment)
+                worker.ReportProgress(0, comment)
             End If
         Catch ex As Exception
 

@@ -149,7 +149,6 @@ Public NotInheritable Class Authentication
 
         parameters = String.Format(CultureInfo.InvariantCulture, "mail={0}&password={1}", Uri.EscapeDataString(email), Uri.EscapeDataString(password))
 
-        Dim postData As Byte() = UTF8Encoding.UTF8.GetBytes(parameters)
         Dim client As New WebClient()
 
         ' WebClient encodes the string body with this encoding, which matches the UTF-8
@@ -170,15 +169,13 @@ Public NotInheritable Class Authentication
         Try
             xDoc = XDocument.Parse(body)
         Catch ex As Exception
-            Dim ex2 As New NicoVideoException(Nothing, ex)
-            [error] = ex2
+            [error] = New NicoVideoException(Nothing, ex)
             Return Nothing
         End Try
 
         ' The status is compared case-insensitively, so "ok" and "OK" both pass.
         If xDoc.<nicovideo_user_response>.@status.ToUpperInvariant() <> "OK" Then
-            Dim ex As New NicoVideoException(xDoc.<nicovideo_user_response>.@status, xDoc.<nicovideo_user_response>.<error>.<code>.Value, xDoc.<nicovideo_user_response>.<error>.<description>.Value, Nothing)
-            [error] = ex
+            [error] = New NicoVideoException(xDoc.<nicovideo_user_response>.@status, xDoc.<nicovideo_user_response>.<error>.<code>.Value, xDoc.<nicovideo_user_response>.<error>.<description>.Value, Nothing)
             Return Nothing
         End If
 
@@ -189,8 +186,7 @@ Public NotInheritable Class Authentication
             ' no error.
             liveTicket = xDoc.<nicovideo_user_response>.<ticket>.Value
         Catch ex As Exception
-            Dim ex2 As New NicoVideoException(xDoc.<nicovideo_user_response>.@status, Nothing, Nothing, ex)
-            [error] = ex2
+            [error] = New NicoVideoException(xDoc.<nicovideo_user_response>.@status, Nothing, Nothing, ex)
             Return Nothing
         End Try
         Return liveTicket

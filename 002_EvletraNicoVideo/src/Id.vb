@@ -141,9 +141,7 @@ Public Class Id
         ' Int32.GetHashCode returns the value itself, so an Id without a prefix hashes to its
         ' number.
         If Prefix Is Nothing Then
-            Dim num As Integer = Number
-
-            Return num.GetHashCode()
+            Return Number.GetHashCode()
         Else
             Return Prefix.GetHashCode() Xor Number.GetHashCode()
         End If

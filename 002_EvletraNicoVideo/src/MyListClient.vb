@@ -17,9 +17,9 @@ Public Class MyListClient
     ''' <summary>
     ''' The cookie is bound to the www host.
     ''' </summary>
-    Public Sub New(userSesseion As Net.Cookie)
+    Public Sub New(userSession As Net.Cookie)
         Me.CookieUri = New Uri("http://www.nicovideo.jp")
-        Me.UserSession = userSesseion
+        Me.UserSession = userSession
     End Sub
 
     Public Function GetDefaultList() As List(Of MyListItem)
@@ -65,11 +65,10 @@ Public Class MyListClient
             ' InvalidCastException.
             errorContainer = DirectCast(dictionary("error"), Dictionary(Of String, Object))
         End If
-        Dim ex As New NicoVideoException(status:=If(dictionary.ContainsKey("status"), Convert.ToString(dictionary("status")), Nothing), _
-                                         errorCode:=If(errorContainer.ContainsKey("code"), Convert.ToString(errorContainer("code")), Nothing), _
-                                         errorDescription:=If(errorContainer.ContainsKey("description"), Convert.ToString(errorContainer("description")), Nothing), _
-                                         innerException:=Nothing)
-        Throw ex
+        Throw New NicoVideoException(status:=If(dictionary.ContainsKey("status"), Convert.ToString(dictionary("status")), Nothing), _
+                                     errorCode:=If(errorContainer.ContainsKey("code"), Convert.ToString(errorContainer("code")), Nothing), _
+                                     errorDescription:=If(errorContainer.ContainsKey("description"), Convert.ToString(errorContainer("description")), Nothing), _
+                                     innerException:=Nothing)
     End Sub
 
 End Class

@@ -19,7 +19,7 @@ Public Class Scrape
         Dim user As User = Nothing
         If m.Success Then
             user = New User(id)
-            user.Name = WebHelper.HtmlDecode(m.Groups("name").Value)
+            user.Name = Web.HttpUtility.HtmlDecode(m.Groups("name").Value)
         End If
         Return user
     End Function
@@ -37,7 +37,7 @@ Public Class Scrape
         Const TitlePattern As String = "<a href=""http://live.nicovideo.jp/(?<dir>watch|gate)/lv\d+"" target=""_blank"" title=""(?<title>.*?)"">"
         m = System.Text.RegularExpressions.Regex.Match(announceText, TitlePattern, System.Text.RegularExpressions.RegexOptions.Singleline)
         If m.Success Then
-            result.Title = WebHelper.HtmlDecode(m.Groups("title").Value)
+            result.Title = Web.HttpUtility.HtmlDecode(m.Groups("title").Value)
             ' A watch link means on air; a gate link leaves IsOnAir at its default.
             If m.Groups("dir").Value = "watch" Then
                 result.IsOnAir = True
@@ -56,7 +56,7 @@ Public Class Scrape
         Const CommunityTitlePattern As String = "<span class=""community"" title=""(?<name>.*?)"">"
         m = System.Text.RegularExpressions.Regex.Match(announceText, CommunityTitlePattern, System.Text.RegularExpressions.RegexOptions.Singleline)
         If m.Success Then
-            result.ChannelCommunity.Name = WebHelper.HtmlDecode(m.Groups("name").Value)
+            result.ChannelCommunity.Name = Web.HttpUtility.HtmlDecode(m.Groups("name").Value)
         End If
         Const CommunityImageUriPattern As String = "<img src=""(?<icon>[\w:/\?\.]*?)"" class=""banner"">"
         m = System.Text.RegularExpressions.Regex.Match(announceText, CommunityImageUriPattern, System.Text.RegularExpressions.RegexOptions.Singleline)
@@ -72,7 +72,7 @@ Public Class Scrape
         Const InfoTextPattern As String = "<p class=""small""  title=""(?<desc>.*?)"""
         m = System.Text.RegularExpressions.Regex.Match(announceText, InfoTextPattern, System.Text.RegularExpressions.RegexOptions.Singleline)
         If m.Success Then
-            result.Description = WebHelper.HtmlDecode(m.Groups("desc").Value)
+            result.Description = Web.HttpUtility.HtmlDecode(m.Groups("desc").Value)
         End If
         Return result
     End Function

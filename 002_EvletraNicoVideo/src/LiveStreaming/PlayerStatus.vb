@@ -139,19 +139,19 @@ Namespace LiveStreaming
 			' LoadAsync starts the thread, so the completion cannot fire before anyone is
 			' listening and leave WaitOne waiting forever.
 			Dim instance = New PlayerStatus()
-			Dim [raiseEvent] = New ManualResetEvent(False)
+			Dim loaded = New ManualResetEvent(False)
 			Dim handledEx As Exception = Nothing
 
 			AddHandler instance.LoadCompleted,
 				Sub(sender As Object, e As AsyncCompletedEventArgs)
 					handledEx = e.Error
-					[raiseEvent].Set()
+					loaded.Set()
 				End Sub
 
 			instance.LoadAsync(liveId, userSession)
 
-			[raiseEvent].WaitOne()
-			[raiseEvent].Close()
+			loaded.WaitOne()
+			loaded.Close()
 
 			' The worker's exception is thrown again on the calling thread, so Load reports
 			' failures as exceptions rather than through the event.
@@ -168,7 +168,7 @@ Namespace LiveStreaming
 		''' <param name="userSession">ログイン中のセッションの <see cref="Cookie" />。</param>
 		Public Sub LoadAsync(liveId As Id, userSession As Cookie)
 			If liveId Is Nothing Then Throw New ArgumentNullException("liveId")
-			If userSession Is Nothing Then Throw New ArgumentNullException("userSesseion")
+			If userSession Is Nothing Then Throw New ArgumentNullException("userSession")
 
 			Me.Id = liveId
 			Me.UserSession = userSession

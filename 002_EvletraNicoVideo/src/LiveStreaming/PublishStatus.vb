@@ -79,19 +79,19 @@ Namespace LiveStreaming
 			Dim instance = New PublishStatus()
 			' A blocking wrapper around LoadAsync. The handler is attached before the thread
 			' starts, so the Set call cannot be missed.
-			Dim [raiseEvent] = New ManualResetEvent(False)
+			Dim loaded = New ManualResetEvent(False)
 			Dim handledEx As Exception = Nothing
 
 			AddHandler instance.LoadCompleted,
 				Sub(sender As Object, e As AsyncCompletedEventArgs)
 					handledEx = e.Error
-					[raiseEvent].Set()
+					loaded.Set()
 				End Sub
 
 			instance.LoadAsync(liveId, userSession)
 
-			[raiseEvent].WaitOne()
-			[raiseEvent].Close()
+			loaded.WaitOne()
+			loaded.Close()
 
 			' The worker's exception is thrown again on the calling thread.
 			If handledEx IsNot Nothing Then Throw handledEx
@@ -106,7 +106,7 @@ Namespace LiveStreaming
 		''' <param name="userSession">ログインに用いるセッションの <see cref="Cookie" />。</param>
 		Public Sub LoadAsync(liveId As Id, userSession As Cookie)
 			If liveId Is Nothing Then Throw New ArgumentNullException("liveId")
-			If userSession Is Nothing Then Throw New ArgumentNullException("userSesseion")
+			If userSession Is Nothing Then Throw New ArgumentNullException("userSession")
 
 			Me.Id = liveId
 			Me.UserSession = userSession
@@ -193,7 +193,7 @@ Namespace LiveStreaming
 				' flag are not read.
 				If userId IsNot Nothing Then
 					_User = New User(New Id(userId))
-					_User.IsPremium = If(doc.<getpublishstatus>.<user>.<is_premium>.Value = "1", True, False)
+					_User.IsPremium = doc.<getpublishstatus>.<user>.<is_premium>.Value = "1"
 					_User.Name = doc.<getpublishstatus>.<user>.<nickname>.Value
 				End If
 

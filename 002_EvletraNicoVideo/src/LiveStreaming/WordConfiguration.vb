@@ -85,7 +85,7 @@ Namespace LiveStreaming
             ' Argument checks run on the calling thread and throw at once; network and parse
             ' errors arrive only through LoadCompleted.
             If liveId Is Nothing Then Throw New ArgumentNullException("liveId")
-            If userSession Is Nothing Then Throw New ArgumentNullException("userSesseion")
+            If userSession Is Nothing Then Throw New ArgumentNullException("userSession")
 
             ' Id and UserSession are stored before the thread starts because GetContent and
             ' AddNGWord read them.
@@ -115,15 +115,12 @@ Namespace LiveStreaming
             Dim ns As System.Xml.Linq.XNamespace = ""
             Dim wordNode As System.Xml.Linq.XName = ns.GetName("response_ngword")
             Dim errorNode As System.Xml.Linq.XName = ns.GetName("error")
-            Dim statusAttribute As System.Xml.Linq.XName = ns.GetName("status")
             Dim codeNode As System.Xml.Linq.XName = ns.GetName("code")
             Dim descriptionNode As System.Xml.Linq.XName = ns.GetName("description")
             Dim itemNode As System.Xml.Linq.XName = ns.GetName("ngclient")
             Dim typeNode As System.Xml.Linq.XName = ns.GetName("type")
             Dim timeNode As System.Xml.Linq.XName = ns.GetName("register_time")
             Dim sourceNode As System.Xml.Linq.XName = ns.GetName("source")
-            Dim isRegExAttribute As System.Xml.Linq.XName = ns.GetName("is_regex")
-            Dim useCaseUnifyAttribute As System.Xml.Linq.XName = ns.GetName("use_case_unify")
 
             Dim doc As System.Xml.Linq.XDocument = Nothing
             Try
@@ -148,11 +145,10 @@ Namespace LiveStreaming
             ' throws.
             If doc.Elements(wordNode).Elements(errorNode).Value IsNot Nothing Then
                 ' Status, code and description are each Nothing when the server omits them.
-                Dim ex As New NicoVideoException(status:=doc.Elements(wordNode).@status, _
-                                                 errorCode:=doc.Elements(wordNode).Elements(errorNode).Elements(codeNode).Value, _
-                                                 errorDescription:=doc.Elements(wordNode).Elements(errorNode).Elements(descriptionNode).Value, _
-                                                 innerException:=Nothing)
-                Throw ex
+                Throw New NicoVideoException(status:=doc.Elements(wordNode).@status, _
+                                             errorCode:=doc.Elements(wordNode).Elements(errorNode).Elements(codeNode).Value, _
+                                             errorDescription:=doc.Elements(wordNode).Elements(errorNode).Elements(descriptionNode).Value, _
+                                             innerException:=Nothing)
             End If
             ' Descendants finds ngclient elements at any depth under the root.
             For Each item As System.Xml.Linq.XElement In doc.Descendants(itemNode)

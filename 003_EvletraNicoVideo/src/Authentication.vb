@@ -126,8 +126,7 @@ Public NotInheritable Class Authentication
         Catch ex As Exception
           ' A response that is not XML is wrapped with no message, keeping the parse error as
           ' the inner exception.
-          Dim ex2 = New NicoVideoException(Nothing, ex)
-          Throw ex2
+          Throw New NicoVideoException(Nothing, ex)
         End Try
 
         ' Status is compared case-insensitively; any status other than OK becomes a

@@ -151,7 +151,7 @@ Public Class Id
       ' number.
       Return Prefix.GetHashCode() Xor Number.GetHashCode()
     Else
-      Return (CType(Number, Integer)).GetHashCode()
+      Return Number.GetHashCode()
     End If
   End Function
 

@@ -6,8 +6,8 @@ Public Class MyListClient : Inherits ClientBase
 
     Public Sub New()
     End Sub
-    Public Sub New(ByVal userSesseion As Net.Cookie)
-        MyBase.New(userSesseion)
+    Public Sub New(ByVal userSession As Net.Cookie)
+        MyBase.New(userSession)
     End Sub
 
     Public Function GetDefaultList() As List(Of MyListItem)
@@ -19,7 +19,6 @@ Public Class MyListClient : Inherits ClientBase
         ' Status is checked before mylistitem is read, so an error response raises
         ' NicoVideoException.
         RaiseExceptionIfNecessary(deserialized)
-        deserialized.ContainsKey("mylistitem")
 
         Dim mylistItems As New List(Of MyListItem)
         Dim items As Object() = deserialized("mylistitem")
@@ -60,14 +59,14 @@ Public Class MyListClient : Inherits ClientBase
         If dictionary.ContainsKey("status") AndAlso _
            Convert.ToString(dictionary("status")).ToUpperInvariant() = "OK" Then
         Else
-            Dim n As New Dictionary(Of String, Object)
+            Dim errorContainer As New Dictionary(Of String, Object)
 
             If dictionary.ContainsKey("error") Then
-                n = CType(dictionary("error"), Dictionary(Of String, Object))
+                errorContainer = CType(dictionary("error"), Dictionary(Of String, Object))
             End If
             Throw New NicoVideoException(If(dictionary.ContainsKey("status"), Convert.ToString(dictionary("status")), Nothing), _
-                                         If(n.ContainsKey("code"), Convert.ToString(n("code")), Nothing), _
-                                         If(n.ContainsKey("description"), Convert.ToString(n("description")), Nothing), _
+                                         If(errorContainer.ContainsKey("code"), Convert.ToString(errorContainer("code")), Nothing), _
+                                         If(errorContainer.ContainsKey("description"), Convert.ToString(errorContainer("description")), Nothing), _
                                          Nothing)
         End If
     End Sub

@@ -15,8 +15,8 @@ Public Class Scrape : Inherits ClientBase
 
         ' The match depends on this exact inline style and the " さん" suffix. If the markup
         ' changes, the method returns Nothing instead of throwing.
-        Dim regex2 As String = "<strong style=""font-size:18px; line-height:1;"">(?<name>.*?)</strong> さん"
-        Dim regexMatch As Match = Regex.Match(html, regex2)
+        Dim namePattern As String = "<strong style=""font-size:18px; line-height:1;"">(?<name>.*?)</strong> さん"
+        Dim regexMatch As Match = Regex.Match(html, namePattern)
         Dim result As User = Nothing
         If regexMatch.Success Then
             result = New User(id)
@@ -29,14 +29,14 @@ Public Class Scrape : Inherits ClientBase
     ''' <summary>Webページへアクセスし、生放送の情報を読み込みます。</summary>
     Public Function LoadLiveProgram(ByVal id As Id) As LiveStreaming.LiveProgram
         Dim html As String = GetContent(New Uri("http://live.nicovideo.jp/embed/" & id.ToString()))
-        Dim regex1, regex2, regex3 As String
+        Dim titlePattern, stationIdPattern, stationNamePattern As String
         Dim regexMatch As Match
         Dim result As New LiveStreaming.LiveProgram(id)
 
         ' The link path "watch" marks the program on air. "gate" leaves IsOnAir at its
         ' default.
-        regex1 = "<a href=""http://live.nicovideo.jp/(?<dir>watch|gate)/lv\d+"" target=""_blank"" title=""(?<title>.*?)"">"
-        regexMatch = Regex.Match(html, regex1, RegexOptions.Singleline)
+        titlePattern = "<a href=""http://live.nicovideo.jp/(?<dir>watch|gate)/lv\d+"" target=""_blank"" title=""(?<title>.*?)"">"
+        regexMatch = Regex.Match(html, titlePattern, RegexOptions.Singleline)
         If regexMatch.Success Then
             result.Title = HttpUtility.HtmlDecode(regexMatch.Groups("title").Value)
             If regexMatch.Groups("dir").Value = "watch" Then
@@ -46,23 +46,23 @@ Public Class Scrape : Inherits ClientBase
 
         ' Takes a co or ch id out of the banner URL. A station is assigned either way, with or
         ' without an id.
-        regex2 = "<img src=""[\w:/\?\.]*?(?<id>(co|ch)\d+)[\w:/\?\.]*?"" class=""banner"">"
-        regexMatch = Regex.Match(html, regex2, RegexOptions.Singleline)
+        stationIdPattern = "<img src=""[\w:/\?\.]*?(?<id>(co|ch)\d+)[\w:/\?\.]*?"" class=""banner"">"
+        regexMatch = Regex.Match(html, stationIdPattern, RegexOptions.Singleline)
         If regexMatch.Success Then
             result.Builder.Station = New LiveStreaming.Station(New Id(regexMatch.Groups("id").Value))
         Else
             result.Builder.Station = New LiveStreaming.Station
         End If
 
-        regex3 = "<span class=""community"" title=""(?<name>.*?)"">"
-        regexMatch = Regex.Match(html, regex3, RegexOptions.Singleline)
+        stationNamePattern = "<span class=""community"" title=""(?<name>.*?)"">"
+        regexMatch = Regex.Match(html, stationNamePattern, RegexOptions.Singleline)
         If regexMatch.Success Then
             result.Station.Name = HttpUtility.HtmlDecode(regexMatch.Groups("name").Value)
         End If
 
         ' The same banner image is read again, this time for its whole URL.
-        Dim regex4 As String = "<img src=""(?<icon>[\w:/\?\.]*?)"" class=""banner"">"
-        regexMatch = Regex.Match(html, regex4, RegexOptions.Singleline)
+        Dim iconPattern As String = "<img src=""(?<icon>[\w:/\?\.]*?)"" class=""banner"">"
+        regexMatch = Regex.Match(html, iconPattern, RegexOptions.Singleline)
         If regexMatch.Success Then
             Dim icon As String = regexMatch.Groups("icon").Value
             If icon.StartsWith("http://") = False Then
@@ -72,8 +72,8 @@ Public Class Scrape : Inherits ClientBase
         End If
 
         ' The double space is literal and must match the page exactly.
-        Dim regex5 As String = "<p class=""small""  title=""(?<desc>.*?)"""
-        regexMatch = Regex.Match(html, regex5, RegexOptions.Singleline)
+        Dim descriptionPattern As String = "<p class=""small""  title=""(?<desc>.*?)"""
+        regexMatch = Regex.Match(html, descriptionPattern, RegexOptions.Singleline)
         If regexMatch.Success Then
             result.Description = HttpUtility.HtmlDecode(regexMatch.Groups("desc").Value)
         End If

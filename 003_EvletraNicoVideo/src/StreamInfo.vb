@@ -105,9 +105,7 @@ Public Class StreamInfo : Inherits IdClientBase
 
         Dim TitleName As XName = XmlNamespace.GetName("title")
 
-        ' This local holds the communityinfo element name. Inside this method it hides the
-        ' StationName property.
-        Dim StationName As XName = XmlNamespace.GetName("communityinfo")
+        Dim CommunityInfoName As XName = XmlNamespace.GetName("communityinfo")
 
         Dim NameName As XName = XmlNamespace.GetName("name")
 
@@ -132,13 +130,10 @@ Public Class StreamInfo : Inherits IdClientBase
 
         If XmlDocument.Elements(GetStreamInfoName).AttributeValue(StatusName).ToUpperInvariant <> "OK" Then
 
-            Dim nvEx As NicoVideoException = _
-                New NicoVideoException(XmlDocument.Elements(GetStreamInfoName).AttributeValue(StatusName), _
-                                        XmlDocument.Elements(GetStreamInfoName).Elements(ErrorName).Elements(CodeName).Value, _
-                                        XmlDocument.Elements(GetStreamInfoName).Elements(ErrorName).Elements(DescriptionName).Value, _
-                                        Nothing)
-
-            Throw nvEx
+            Throw New NicoVideoException(XmlDocument.Elements(GetStreamInfoName).AttributeValue(StatusName), _
+                                         XmlDocument.Elements(GetStreamInfoName).Elements(ErrorName).Elements(CodeName).Value, _
+                                         XmlDocument.Elements(GetStreamInfoName).Elements(ErrorName).Elements(DescriptionName).Value, _
+                                         Nothing)
 
         End If
 
@@ -154,10 +149,10 @@ Public Class StreamInfo : Inherits IdClientBase
 
         ' Station Name and Uri
 
-        _StationName = XmlDocument.Elements(GetStreamInfoName).Elements(StationName).Elements(NameName).Value
+        _StationName = XmlDocument.Elements(GetStreamInfoName).Elements(CommunityInfoName).Elements(NameName).Value
         ' An empty, missing or relative thumbnail makes the Uri constructor throw. That
         ' exception is not converted to NicoVideoException.
-        _StationIconUri = New Uri(XmlDocument.Elements(GetStreamInfoName).Elements(StationName).Elements(ThumbnailName).Value)
+        _StationIconUri = New Uri(XmlDocument.Elements(GetStreamInfoName).Elements(CommunityInfoName).Elements(ThumbnailName).Value)
 
         ' Done
 

@@ -105,8 +105,6 @@ Public Class VideoClient : Inherits IdClientBase
             Integer.TryParse(thumb.Elements(xmlCommentNum).Value, _Info.CommentCount)
             Integer.TryParse(thumb.Elements(xmlMyListCounter).Value, _Info.MyListCount)
 
-            thumb = Nothing
-
         Catch ex As Exception
             Throw New NicoVideoException(doc.Elements(xmlRoot).AttributeValue(xmlStatus), Nothing, Nothing, ex)
         End Try

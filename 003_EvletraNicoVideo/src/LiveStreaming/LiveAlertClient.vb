@@ -198,8 +198,8 @@ Namespace LiveStreaming
                                 ' Parse errors are swallowed so one bad message does not end the
                                 ' connection.
                                 If xmlText.StartsWith("<chat") Then
-                                    Dim reader As XDocument = XDocument.Parse(xmlText)
-                                    ParseComment(reader)
+                                    Dim document As XDocument = XDocument.Parse(xmlText)
+                                    ParseComment(document)
                                 End If
                             Catch ex As Exception
                             End Try

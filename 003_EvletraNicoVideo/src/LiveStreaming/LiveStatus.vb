@@ -153,13 +153,10 @@ Namespace LiveStreaming
 
                 ' The status check ignores case, so "ok" and "OK" both pass. Any other status puts
                 ' the error element's code and description into the exception.
-                Dim nvEx As NicoVideoException = _
-                    New NicoVideoException(XmlDocument.Elements(GetPlayerStatusName).AttributeValue(StatusName), _
-                                            XmlDocument.Elements(GetPlayerStatusName).Elements(ErrorName).Elements(CodeName).Value, _
-                                            XmlDocument.Elements(GetPlayerStatusName).Elements(ErrorName).Elements(DescriptionName).Value, _
-                                            Nothing)
-
-                Throw nvEx
+                Throw New NicoVideoException(XmlDocument.Elements(GetPlayerStatusName).AttributeValue(StatusName), _
+                                             XmlDocument.Elements(GetPlayerStatusName).Elements(ErrorName).Elements(CodeName).Value, _
+                                             XmlDocument.Elements(GetPlayerStatusName).Elements(ErrorName).Elements(DescriptionName).Value, _
+                                             Nothing)
 
             End If
 

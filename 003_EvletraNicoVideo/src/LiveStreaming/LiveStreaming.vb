@@ -132,7 +132,7 @@ Namespace LiveStreaming
             ' Nothing.
             If sourceType = NGWordSourceType.Word Then
                 'IDなら単語正規表現に変換しない
-                If sourceIsRegEx = False AndAlso sourceNeedNormalization <> 0 Then
+                If Not sourceIsRegEx AndAlso sourceNeedNormalization Then
                     Me.RegExPattern = BuildRegExPattern(Me)
                 ElseIf sourceIsRegEx Then
                     ' A regex source that Regex.Escape leaves unchanged is treated as plain text

@@ -142,13 +142,10 @@ Namespace LiveStreaming
 
                 ' The status check ignores case. Any other status reports the error element's code
                 ' and description.
-                Dim nvEx As NicoVideoException = _
-                    New NicoVideoException(XmlDocument.Elements(GetPublishStatusName).AttributeValue(StatusName), _
-                                            XmlDocument.Elements(GetPublishStatusName).Elements(ErrorName).Elements(CodeName).Value, _
-                                            XmlDocument.Elements(GetPublishStatusName).Elements(ErrorName).Elements(DescriptionName).Value, _
-                                            Nothing)
-
-                Throw nvEx
+                Throw New NicoVideoException(XmlDocument.Elements(GetPublishStatusName).AttributeValue(StatusName), _
+                                             XmlDocument.Elements(GetPublishStatusName).Elements(ErrorName).Elements(CodeName).Value, _
+                                             XmlDocument.Elements(GetPublishStatusName).Elements(ErrorName).Elements(DescriptionName).Value, _
+                                             Nothing)
 
             End If
 
